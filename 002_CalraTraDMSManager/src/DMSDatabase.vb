@@ -71,7 +71,6 @@ Public Class DMSDatabase
         m_CurrentProgressBar = CurrentProgressBar
         m_CurrentProgressLabel = CurrentProgressLabel
         m_TinyProgressBar = TinyProgress
-        m_DMSPath = DMSPath
 
         m_TTSVoice = TTSVoice
         m_TTSRate = TTSRate
@@ -99,6 +98,7 @@ Public Class DMSDatabase
         If DMSPath.EndsWith("\") = False Then
             DMSPath = DMSPath & "\"
         End If
+        m_DMSPath = DMSPath
 
         m_ApplicationPath = ApplicationPath
 
@@ -773,6 +773,7 @@ Public Class DMSDatabase
     ''' name.
     ''' </summary>
     Private Sub WriteAnnouncementFiles(ByVal BrowsingType As BrowseType, ByVal SourceCollection As SortedList)
+        EnsureFilePathExists(m_DMSPath & "TTS\")
         m_CurrentProgressBar.Maximum = SourceCollection.Count + 1
         m_CurrentProgressBar.Value = 0
         m_CurrentProgressLabel.Text = "Generating SSA/VIOT announcements for: "

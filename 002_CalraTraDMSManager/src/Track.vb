@@ -325,7 +325,13 @@ Public Class Track
 
 #Region " Write Tags "
     Public Sub WriteTags()
-
+        ' Writes the three values ReadTags reads back into the track's file
+        Using TagFile As TagLib.File = TagLib.File.Create(Me.m_TrackLocation)
+            TagFile.Tag.Title = Me.m_TrackTitle
+            TagFile.Tag.Performers = New String() {Me.m_TrackArtist}
+            TagFile.Tag.Album = Me.m_TrackAlbum
+            TagFile.Save()
+        End Using
     End Sub
 #End Region
 
