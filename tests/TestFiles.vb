@@ -15,12 +15,7 @@ Public Module TestFiles
         Using Sox As Process = Process.Start(New ProcessStartInfo("sox", "-n -r 8000 -c 1 """ & FilePath & """ synth 0.1 sine 440") With {.UseShellExecute = False})
             Sox.WaitForExit()
         End Using
-        Using TagFile As TagLib.File = TagLib.File.Create(FilePath)
-            TagFile.Tag.Title = Title
-            TagFile.Tag.Performers = New String() {Artist}
-            TagFile.Tag.Album = AlbumName
-            TagFile.Save()
-        End Using
+        Call New Track("", "") With {.TrackDMSLocation = FilePath, .TrackTitle = Title, .TrackArtist = Artist, .TrackAlbumName = AlbumName}.WriteTags()
     End Sub
 
     ''' <summary>The file's bytes read as 4-byte little-endian integers.</summary>
