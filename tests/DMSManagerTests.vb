@@ -43,6 +43,11 @@ Public Class DMSManagerTests
         For Each Name As String In {"First", "Second", "Abba", "Zed", "Rock", "Jazz"}
             Assert.True(IO.File.Exists("E:/TTS/" & Name & ".wav"), Name)
         Next
+
+        ' A full drive: tracks.db can't be written, and the build fails
+        IO.Directory.CreateDirectory("F:")
+        Process.Start("ln", "-s /dev/full F:/tracks.db").WaitForExit()
+        Assert.False(New DMSDatabase().BuildDMSDatabases("F:", "F:/Profile", Playlists, "", Labels(0), Bars(0), Labels(1), Bars(1), Bars(2), "", 0, 22050))
     End Sub
 
     <Fact>
@@ -90,7 +95,7 @@ Public Class DMSManagerTests
         Assert.Equal("Jazz\b.wav", Original.ModifyKey("Jazz"))
 
         Dim Copy As Track = Original.Clone("Pop")
-        Assert.Equal({"Pop\b.wav", "Jazz", "Alpha", "b.wav"}, {Copy.TrackKey, Copy.TrackAlbumName, Copy.TrackTitle, Copy.RelativeLocation})
+        Assert.Equal({"Pop\b.wav", "Pop", "Alpha", "a.wav"}, {Copy.TrackKey, Copy.TrackAlbumName, Copy.TrackTitle, Copy.RelativeLocation})
     End Sub
 
     <Fact>
@@ -131,8 +136,11 @@ Public Class DMSManagerTests
         Assert.Equal({2, 1}, ReadIntegers("E:/Profile/num_tracks.db"))
         Assert.True(IO.File.Exists("E:/TTS/Zed.wav"))
 
-        StartUp.Main({"E:", "E:/Profile"})
-        Assert.Equal(1, Environment.ExitCode)
-        Environment.ExitCode = 0
+        ' A DMS path that isn't there fails the build; too few arguments print the usage
+        For Each Args() As String In {New String() {"F:", "F:/Profile", "E:/Rock"}, New String() {"E:", "E:/Profile"}}
+            StartUp.Main(Args)
+            Assert.Equal(1, Environment.ExitCode)
+            Environment.ExitCode = 0
+        Next
     End Sub
 End Class

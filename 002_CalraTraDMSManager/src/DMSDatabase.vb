@@ -104,7 +104,7 @@ Public Class DMSDatabase
 
         m_Playlists = Playlists
 
-        WriteTrackIndexes(DMSPath)
+        If WriteTrackIndexes(DMSPath) = False Then Return False
 
         Return True
     End Function
@@ -153,6 +153,7 @@ Public Class DMSDatabase
                 bwTracksFile.Close()
                 fsTracksFile.Close()
             Catch ex As Exception
+                Throw
             End Try
 
             WriteTracksDat(DMSPath, TrackCount)
@@ -174,7 +175,7 @@ Public Class DMSDatabase
         m_OverAllProgressLabel.Refresh()
 
         ' This must equal the number of tracks iterated below. One increment past Maximum throws,
-        ' and the outer Catch then skips the announcements.
+        ' and the build then fails without the announcements.
         m_CurrentProgressBar.Maximum = TotalTrackCount
         m_CurrentProgressBar.Value = 0
         m_CurrentProgressLabel.Text = "Writing DMS track positions..."
@@ -225,6 +226,7 @@ Public Class DMSDatabase
 
             Catch ex As Exception
                 Dim Message As String = ex.Message
+                Throw
             End Try
             ' This runs after tracks.dat is closed, and only if nothing above threw.
             WriteAnnouncementFiles(BrowseType.BrowseMode_Albums, m_Albums)
@@ -232,6 +234,7 @@ Public Class DMSDatabase
             WriteAnnouncementFiles(BrowseType.BrowseMode_Genre, m_Genres)
         Catch ex As Exception
             Dim Message As String = ex.Message
+            Throw
         End Try
     End Sub
 
@@ -333,9 +336,8 @@ Public Class DMSDatabase
                     Dim VioTrack As String = Track.TrackDMSLocation
                     ' Drops the first three characters, such as a drive prefix "E:\", and turns
                     ' backslashes into slashes. For example, "E:\Rock\a.mp3" becomes
-                    ' "/dos/data/Rock/a.mp3". A location shorter than three characters throws here
-                    ' and ends this pass through the outer Catch, which returns only the offsets
-                    ' gathered so far.
+                    ' "/dos/data/Rock/a.mp3". A location shorter than three characters throws here,
+                    ' and the outer Catch closes tracks.db and fails the build.
                     VioTrack = "/dos/data/" & VioTrack.Substring(3).Replace("\", "/")
 
                     ' Each record is nine UTF-8 fields separated by tabs and ended by CRLF, so a
@@ -365,6 +367,7 @@ Public Class DMSDatabase
 
             Catch ex As Exception
                 Dim Message As String = ex.Message
+                Throw
             End Try
 
             m_CurrentProgressLabel.Text = "Writing Playlist SSA files ..."
@@ -432,6 +435,7 @@ Public Class DMSDatabase
                 fsIndexFile.Close()
                 fsIndexFile = Nothing
             End If
+            Throw
         End Try
         Return Indices
     End Function
@@ -485,10 +489,11 @@ Public Class DMSDatabase
                 FileStream.Close()
 
             Catch
+                Throw
             End Try
 
         Catch
-
+            Throw
         End Try
     End Sub
 
@@ -576,10 +581,11 @@ Public Class DMSDatabase
                 FileStream.Close()
 
             Catch
+                Throw
             End Try
 
         Catch
-
+            Throw
         End Try
     End Sub
 
@@ -671,12 +677,14 @@ Public Class DMSDatabase
                 FileStream.Close()
 
             Catch
+                Throw
             End Try
 
         Catch
             If Not FileStream Is Nothing Then
                 FileStream.Close()
             End If
+            Throw
         End Try
     End Sub
 

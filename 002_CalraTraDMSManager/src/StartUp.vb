@@ -28,8 +28,9 @@ Public Module StartUp
             Playlists.Add(Playlist)
         Next
 
-        Call New DMSDatabase().BuildDMSDatabases(Args(0), Args(1), Playlists, Application.StartupPath, OverAllProgressLabel, OverAllProgressBar, _
-                                                 CurrentProgressLabel, CurrentProgressBar, TinyProgressBar, "", 0, 22050)
+        ' A build that fails ends with 1
+        If Not New DMSDatabase().BuildDMSDatabases(Args(0), Args(1), Playlists, Application.StartupPath, OverAllProgressLabel, OverAllProgressBar, _
+                                                   CurrentProgressLabel, CurrentProgressBar, TinyProgressBar, "", 0, 22050) Then Environment.ExitCode = 1
         Window.Close()
     End Sub
 End Module

@@ -255,14 +255,14 @@ Public Class Track
         ' ######################################################################################
         Dim NewTrack As Track
 
-        ' The new track starts with an empty location, so the source's original location is not
-        ' carried over and the clone's RelativeLocation is its current location.
+        ' The new track starts with an empty location, so the source's original location is
+        ' copied below and the clone's RelativeLocation is the source's.
         NewTrack = New Track(Me.m_BassStartupPath, Me.m_AlbumKey)
 
         With NewTrack
-            ' The getter returns the album key when no album name is set, so the clone stores that
-            ' key as an explicit album name.
-            .TrackAlbumName = Me.TrackAlbumName
+            ' Only an album name that was read or set is copied, so a clone without one falls back
+            ' to its own album key.
+            .TrackAlbumName = Me.m_TrackAlbum
             .FileName = Me.FileName
             .TagInfo = Me.TagInfo
             .Modified = Me.Modified()
@@ -270,6 +270,7 @@ Public Class Track
             ' Runs after FileName, so when the file exists its name taken from the path overwrites
             ' the filename copied above.
             .TrackDMSLocation = Me.TrackDMSLocation()
+            .m_OriginalLocation = Me.m_OriginalLocation
             .TrackTitle = Me.TrackTitle
             ' Copies the title when no phonetic title is set, so the clone holds it as its own
             ' phonetic value.
@@ -290,8 +291,8 @@ Public Class Track
         ' ######################################################################################
         Dim NewTrack As Track = Me.Clone
 
-        ' Only the key changes; an album name copied from the old key stays, so a track keyed
-        ' "Rock" with no album name, cloned with "Jazz", still reports "Rock" as its album name.
+        ' Only the key changes, so a track keyed "Rock" with no album name, cloned with "Jazz",
+        ' reports "Jazz" as its album name.
         NewTrack.m_AlbumKey = NewAlbumKey
 
         Return NewTrack
