@@ -19,8 +19,7 @@ Public Class HackWizard
     Public Function NewWizard(ByVal DriveLetter As String, ByVal OwnerForm As Windows.Forms.Form, ByVal StartupPath As String, ByVal DMSDevice As StorageDevice, ByRef LBARequired As Boolean)
         m_StartupPath = StartupPath
         m_Wizard = New DMS_PhatHack()
-        Dim i As Boolean = m_Wizard.NewDMS(DriveLetter, DMSDevice, StartupPath, LBARequired)
-        Return i
+        Return m_Wizard.NewDMS(DriveLetter, DMSDevice, StartupPath, LBARequired)
     End Function
 
     Private Sub m_Wizard_CreatingPartitions() Handles m_Wizard.CreatingPartitions

@@ -225,7 +225,6 @@ Public Class DMSDatabase
                 bwIndexFile.Close()
 
             Catch ex As Exception
-                Dim Message As String = ex.Message
                 Throw
             End Try
             ' This runs after tracks.dat is closed, and only if nothing above threw.
@@ -233,7 +232,6 @@ Public Class DMSDatabase
             WriteAnnouncementFiles(BrowseType.BrowseMode_Artist, m_Artists)
             WriteAnnouncementFiles(BrowseType.BrowseMode_Genre, m_Genres)
         Catch ex As Exception
-            Dim Message As String = ex.Message
             Throw
         End Try
     End Sub
@@ -268,7 +266,6 @@ Public Class DMSDatabase
     Private Function WriteTracksDB(ByVal DMSPath As String) As Integer()
         Dim UniqueTrackID As Integer
         Dim Indices(0) As Integer
-        Dim IndicesIndex As Integer
         Dim PlaylistNo As Integer = 0
         Dim fsIndexFile As FileStream = Nothing
         Dim bwIndexFile As BinaryWriter
@@ -366,7 +363,6 @@ Public Class DMSDatabase
                 fsIndexFile.Close()
 
             Catch ex As Exception
-                Dim Message As String = ex.Message
                 Throw
             End Try
 
@@ -533,10 +529,10 @@ Public Class DMSDatabase
                 SL = CType(SourceAlbumCollection, SortedList)
                 ' Max is inclusive, so count-1 is the last index. An empty list runs no iterations
                 ' and writes -1 for every letter.
-                Max = CType(SourceAlbumCollection.count - 1, Integer)
+                Max = SourceAlbumCollection.count - 1
             Else
                 Col = CType(SourceAlbumCollection, Collection)
-                Max = CType(SourceAlbumCollection.count, Integer)
+                Max = SourceAlbumCollection.count
             End If
 
             Dim LastPos As Integer = 0
@@ -611,7 +607,6 @@ Public Class DMSDatabase
 
     Private Sub BuildAlbumData(ByVal TrackItem As Track)
         Dim PL As Album = Nothing
-        Dim TK As Track
         ' Grouping is by album name alone, so same-named albums by different artists share one
         ' group.
         If m_Albums.Contains(TrackItem.TrackAlbumName) = False Then
@@ -622,8 +617,7 @@ Public Class DMSDatabase
             PL = CType(m_Albums.Item(TrackItem.TrackAlbumName), Album)
         End If
 
-        TK = New Track(m_ApplicationPath, PL.AlbumKey)
-        TK = TrackItem.Clone(PL.AlbumKey)
+        Dim TK As Track = TrackItem.Clone(PL.AlbumKey)
         ' Positions are 1-based and follow insertion order, which is playlist order and then track
         ' order.
         TK.TrackPosition = PL.Tracks.Count + 1
@@ -731,15 +725,13 @@ Public Class DMSDatabase
             PL = CType(m_Artists.Item(TrackItem.TrackArtist), Album)
         End If
 
-        Dim TK As New Track(m_ApplicationPath, PL.AlbumKey)
-        TK = TrackItem.Clone(PL.AlbumKey)
+        Dim TK As Track = TrackItem.Clone(PL.AlbumKey)
         TK.TrackPosition = PL.Tracks.Count + 1
         PL.Tracks.Add(TK)
     End Sub
 
     Private Sub BuildGenreData(ByVal TrackItem As Track, ByVal GenreName As String)
         Dim PL As Album = Nothing
-        Dim TK As Track
         ' The genre comes from the playlist, not the track, so all tracks of a playlist share one
         ' genre group. Blank genres are grouped as "Unclassified".
         If GenreName = "" Then GenreName = "Unclassified"
@@ -751,8 +743,7 @@ Public Class DMSDatabase
             PL = CType(m_Genres.Item(GenreName), Album)
         End If
 
-        TK = New Track(m_ApplicationPath, GenreName)
-        TK = TrackItem.Clone(GenreName)
+        Dim TK As Track = TrackItem.Clone(GenreName)
         TK.TrackPosition = PL.Tracks.Count + 1
         PL.Tracks.Add(TK)
     End Sub

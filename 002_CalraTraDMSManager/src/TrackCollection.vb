@@ -20,14 +20,13 @@ Public Class TrackCollection
     Default Public ReadOnly Property Item(ByVal Index As Integer) As Track
         Get
             ' Get the collection based on the index value of the collection
-            Dim Err As Exception = Nothing
             Dim ThisTrack As Track
 
             Try
                 ' An out-of-range index throws inside BaseGet, which is caught so the property
                 ' returns Nothing instead.
                 ThisTrack = DirectCast(Me.BaseGet(Index), Track)
-            Catch Err
+            Catch
                 ThisTrack = Nothing
             End Try
 
