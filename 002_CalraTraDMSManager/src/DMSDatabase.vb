@@ -167,8 +167,8 @@ Public Class DMSDatabase
 
 
     Private Sub WriteTracksDat(ByVal DMSPath As String, ByVal TotalTrackCount As Integer)
-        Dim fsIndexFile As FileStream = Nothing
-        Dim bwIndexFile As BinaryWriter
+        Dim fsTracksDat As FileStream = Nothing
+        Dim bwTracksDat As BinaryWriter
         Dim I As Integer
 
         m_OverAllProgressLabel.Text = "Finalising DMS databases..."
@@ -184,8 +184,8 @@ Public Class DMSDatabase
         Try
 
 
-            fsIndexFile = New FileStream(DMSPath & "tracks.dat", FileMode.Create)
-            bwIndexFile = New BinaryWriter(fsIndexFile)
+            fsTracksDat = New FileStream(DMSPath & "tracks.dat", FileMode.Create)
+            bwTracksDat = New BinaryWriter(fsTracksDat)
 
             I = 0
             For Each Playlist As Album In m_Playlists
@@ -200,29 +200,29 @@ Public Class DMSDatabase
                     ' starts at byte 32*(k-1), and UniqueID 10 starts at byte 288.
                     Dim DiscIDBytes As Byte() = GetBytes(I)
                     Dim PlaylistPosBytes As Byte() = GetBytes(Track.TrackPosition)
-                    bwIndexFile.Write(DiscIDBytes)
-                    bwIndexFile.Write(PlaylistPosBytes)
+                    bwTracksDat.Write(DiscIDBytes)
+                    bwTracksDat.Write(PlaylistPosBytes)
 
                     'Get the Genre
                     GetTrackInMode(Track.UniqueID, m_Genres, DiscID, PlaylistPosition)
-                    bwIndexFile.Write(GetBytes(DiscID))
-                    bwIndexFile.Write(GetBytes(PlaylistPosition))
+                    bwTracksDat.Write(GetBytes(DiscID))
+                    bwTracksDat.Write(GetBytes(PlaylistPosition))
 
                     'Get the Artist
                     GetTrackInMode(Track.UniqueID, m_Artists, DiscID, PlaylistPosition)
-                    bwIndexFile.Write(GetBytes(DiscID))
-                    bwIndexFile.Write(GetBytes(PlaylistPosition))
+                    bwTracksDat.Write(GetBytes(DiscID))
+                    bwTracksDat.Write(GetBytes(PlaylistPosition))
 
                     'Get the Album
                     GetTrackInMode(Track.UniqueID, m_Albums, DiscID, PlaylistPosition)
-                    bwIndexFile.Write(GetBytes(DiscID))
-                    bwIndexFile.Write(GetBytes(PlaylistPosition))
+                    bwTracksDat.Write(GetBytes(DiscID))
+                    bwTracksDat.Write(GetBytes(PlaylistPosition))
                     m_CurrentProgressBar.Value += 1
                 Next
             Next
             Try
-                fsIndexFile.Close()
-                bwIndexFile.Close()
+                fsTracksDat.Close()
+                bwTracksDat.Close()
 
             Catch ex As Exception
                 Throw
@@ -267,8 +267,8 @@ Public Class DMSDatabase
         Dim UniqueTrackID As Integer
         Dim Indices(0) As Integer
         Dim PlaylistNo As Integer = 0
-        Dim fsIndexFile As FileStream = Nothing
-        Dim bwIndexFile As BinaryWriter
+        Dim fsTracksDB As FileStream = Nothing
+        Dim bwTracksDB As BinaryWriter
         m_OverAllProgressBar.Value = m_OverAllProgressBar.Value + 1
         m_CurrentProgressBar.Maximum = 5
         m_CurrentProgressBar.Value = 0
@@ -301,9 +301,9 @@ Public Class DMSDatabase
             m_CurrentProgressLabel.Parent.Refresh()
 
             'Write the main database
-            fsIndexFile = New FileStream(DMSPath & "tracks.db", FileMode.Create)
+            fsTracksDB = New FileStream(DMSPath & "tracks.db", FileMode.Create)
 
-            bwIndexFile = New BinaryWriter(fsIndexFile)
+            bwTracksDB = New BinaryWriter(fsTracksDB)
 
             For Each Playlist As Album In m_Playlists
                 PlaylistNo = PlaylistNo + 1
@@ -328,7 +328,7 @@ Public Class DMSDatabase
                     ' Length is read before this record is written, so the entry is the byte
                     ' offset where the record starts. CInt limits tracks.db to about 2 GB. Entry
                     ' k-1 belongs to the track with UniqueID k.
-                    Indices(UniqueTrackID - 1) = CInt(fsIndexFile.Length)
+                    Indices(UniqueTrackID - 1) = CInt(fsTracksDB.Length)
 
                     Dim VioTrack As String = Track.TrackDMSLocation
                     ' Drops the first three characters, such as a drive prefix "E:\", and turns
@@ -339,15 +339,15 @@ Public Class DMSDatabase
 
                     ' Each record is nine UTF-8 fields separated by tabs and ended by CRLF, so a
                     ' field holding a tab or a line break shifts the columns.
-                    bwIndexFile.Write(GetBytes(VioTrack & vbTab))
-                    bwIndexFile.Write(GetBytes(Track.TrackTitle & vbTab))
-                    bwIndexFile.Write(GetBytes(Track.TrackArtist & vbTab))
-                    bwIndexFile.Write(GetBytes(Playlist.Name & vbTab))
-                    bwIndexFile.Write(GetBytes(Playlist.AlbumGenre & vbTab))
-                    bwIndexFile.Write(GetBytes(UniqueTrackID & vbTab))
-                    bwIndexFile.Write(GetBytes(Track.RelativeLocation & vbTab))
-                    bwIndexFile.Write(GetBytes(Track.TrackPosition & vbTab))
-                    bwIndexFile.Write(GetBytes(Playlist.ArtLocation & Microsoft.VisualBasic.vbCrLf))
+                    bwTracksDB.Write(GetBytes(VioTrack & vbTab))
+                    bwTracksDB.Write(GetBytes(Track.TrackTitle & vbTab))
+                    bwTracksDB.Write(GetBytes(Track.TrackArtist & vbTab))
+                    bwTracksDB.Write(GetBytes(Playlist.Name & vbTab))
+                    bwTracksDB.Write(GetBytes(Playlist.AlbumGenre & vbTab))
+                    bwTracksDB.Write(GetBytes(UniqueTrackID & vbTab))
+                    bwTracksDB.Write(GetBytes(Track.RelativeLocation & vbTab))
+                    bwTracksDB.Write(GetBytes(Track.TrackPosition & vbTab))
+                    bwTracksDB.Write(GetBytes(Playlist.ArtLocation & Microsoft.VisualBasic.vbCrLf))
 
                     m_TinyProgressBar.Value = m_TinyProgressBar.Value + 1
                     m_TinyProgressBar.Parent.Refresh()
@@ -359,8 +359,8 @@ Public Class DMSDatabase
             m_TinyProgressBar.Maximum = 1
             m_TinyProgressBar.Value = 0
             Try
-                bwIndexFile.Close()
-                fsIndexFile.Close()
+                bwTracksDB.Close()
+                fsTracksDB.Close()
 
             Catch ex As Exception
                 Throw
@@ -427,9 +427,9 @@ Public Class DMSDatabase
             WriteAlphaDB(BrowseType.BrowseMode_Genre, m_Genres)
 
         Catch
-            If fsIndexFile IsNot Nothing Then
-                fsIndexFile.Close()
-                fsIndexFile = Nothing
+            If fsTracksDB IsNot Nothing Then
+                fsTracksDB.Close()
+                fsTracksDB = Nothing
             End If
             Throw
         End Try

@@ -73,20 +73,20 @@ End Class
 
 Public Class TrackCollectionEnumerator
     Implements IEnumerator
-    Private i As Integer = -1
-    Private mycol As TrackCollection
-    Private state As Boolean
+    Private m_Index As Integer = -1
+    Private m_Tracks As TrackCollection
+    Private m_HasCurrent As Boolean
 
-    Friend Sub New(ByVal f As TrackCollection)
-        mycol = f
+    Friend Sub New(ByVal Tracks As TrackCollection)
+        m_Tracks = Tracks
     End Sub
 
     Public ReadOnly Property Current() As Object Implements IEnumerator.Current
         Get
-            If (state) Then
+            If (m_HasCurrent) Then
                 ' Reads by index on each call, so changes made to the collection during
                 ' enumeration are not detected.
-                Return mycol(i)
+                Return m_Tracks(m_Index)
             Else
                 Throw New InvalidOperationException
             End If
@@ -94,16 +94,16 @@ Public Class TrackCollectionEnumerator
     End Property
 
     Public Function MoveNext() As Boolean Implements IEnumerator.MoveNext
-        i = i + 1
-        If i >= mycol.Count Then
-            state = False
+        m_Index = m_Index + 1
+        If m_Index >= m_Tracks.Count Then
+            m_HasCurrent = False
         Else
-            state = True
+            m_HasCurrent = True
         End If
-        Return state
+        Return m_HasCurrent
     End Function
 
     Public Sub Reset() Implements IEnumerator.Reset
-        i = -1
+        m_Index = -1
     End Sub
 End Class
