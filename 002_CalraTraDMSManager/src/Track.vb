@@ -38,7 +38,7 @@ Public Class Track
         ' PARAMS  : BassStartupPath = runtime location for bass.net dlls and tag offsets
         '         : AlbumKey = the current album key for the track
         ' ######################################################################################
-        MyBase.new()
+        MyBase.New()
         Me.m_AlbumKey = AlbumKey
         Me.m_BassStartupPath = BassStartupPath
         ' Register with BASSNET
